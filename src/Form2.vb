@@ -316,6 +316,51 @@ Public Class Form2
     End Function
 
 
+    ''' <summary>
+    ''' Makes a view in the middleware database over each user table of the CBS database. A failed
+    ''' statement is logged by ExecuteQuery and the run goes on with the next table.
+    ''' </summary>
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        Try
+            intCounter = 0
+            If DBType = DataBaseTypeEnum.dbOracle Then
+                dtTmp = OpenDataTableCBS("select tname as name from tab where tabtype = 'TABLE' order by tname")
+            Else
+                dtTmp = OpenDataTableCBS("select name from sysobjects where xtype = 'U' order by name")
+            End If
+
+            For Each dr As DataRow In dtTmp.Rows
+                Dim sTblName As String = dr("name") & ""
+                lblStatus.Text = "Generating View " & GetMWDataName(sTblName) & " ..."
+                lblStatus.Refresh()
+                Try
+                    sFields = ""
+                    For Each dc As DataColumn In OpenDataTableCBS("select * from " & GetCBSDataName(sTblName) & " where 1 = 0").Columns
+                        sFields = sFields & If(sFields = "", "", ", ") & dc.ColumnName
+                    Next
+
+                    If DBType = DataBaseTypeEnum.dbOracle Then
+                        strQuery = "CREATE OR REPLACE VIEW "
+                    ElseIf CheckTableExists(GetMWDataName(sTblName)) Then
+                        Continue For
+                    ElseIf IsViewExist(GetMWDataName(sTblName)) Then
+                        strQuery = "ALTER VIEW "
+                    Else
+                        strQuery = "CREATE VIEW "
+                    End If
+                    strQuery = strQuery & GetMWDataName(sTblName) & " AS SELECT " & sFields & " FROM " & GetCBSDataName(sTblName)
+                    ExecuteQuery(strQuery)
+                    If IsViewExist(GetMWDataName(sTblName)) Then intCounter = intCounter + 1
+                Catch ex As Exception
+                    ' OpenDataTableCBS has logged why the columns could not be read.
+                End Try
+            Next
+            lblStatus.Text = intCounter & " View(s) Generated."
+        Catch ex As Exception
+            lblStatus.Text = "View Generation Failed."
+        End Try
+    End Sub
+
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         End
     End Sub
