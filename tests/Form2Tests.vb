@@ -1,7 +1,5 @@
 Imports System.Configuration
-Imports System.Data
 Imports System.Data.Odbc
-Imports System.Diagnostics
 Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms

@@ -2,7 +2,6 @@
 ' and for an Oracle server, which can't be had here. Its three classes hand the work on to
 ' System.Data.Odbc, so the connection string is an ODBC one (MariaDB's driver here); Oracle's
 ' catalogue view TAB comes from stubs/catalog.sql.
-Imports System.Data
 Imports System.Data.Common
 Imports System.Data.Odbc
 
