@@ -331,7 +331,8 @@ Public Class Form2
 
             For Each dr As DataRow In dtTmp.Rows
                 Dim sTblName As String = dr("name") & ""
-                lblStatus.Text = "Generating View " & GetMWDataName(sTblName) & " ..."
+                Dim sViewName As String = GetMWDataName(sTblName)
+                lblStatus.Text = "Generating View " & sViewName & " ..."
                 lblStatus.Refresh()
                 Try
                     sFields = ""
@@ -341,16 +342,16 @@ Public Class Form2
 
                     If DBType = DataBaseTypeEnum.dbOracle Then
                         strQuery = "CREATE OR REPLACE VIEW "
-                    ElseIf CheckTableExists(GetMWDataName(sTblName)) Then
+                    ElseIf CheckTableExists(sViewName) Then
                         Continue For
-                    ElseIf IsViewExist(GetMWDataName(sTblName)) Then
+                    ElseIf IsViewExist(sViewName) Then
                         strQuery = "ALTER VIEW "
                     Else
                         strQuery = "CREATE VIEW "
                     End If
-                    strQuery = strQuery & GetMWDataName(sTblName) & " AS SELECT " & sFields & " FROM " & GetCBSDataName(sTblName)
+                    strQuery = strQuery & sViewName & " AS SELECT " & sFields & " FROM " & GetCBSDataName(sTblName)
                     ExecuteQuery(strQuery)
-                    If IsViewExist(GetMWDataName(sTblName)) Then intCounter = intCounter + 1
+                    If IsViewExist(sViewName) Then intCounter = intCounter + 1
                 Catch ex As Exception
                     ' OpenDataTableCBS has logged why the columns could not be read.
                 End Try
