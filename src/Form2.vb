@@ -25,7 +25,7 @@ Public Class Form2
 
     ''' <summary>
     ''' The provider object is created only when myConn is Nothing, and an already open connection
-    ''' is reused. Failures are logged, not rethrown.
+    ''' is reused. Failures are logged and rethrown.
     ''' </summary>
     Private Sub cnOpen()
         Try
@@ -49,6 +49,7 @@ Public Class Form2
             End If
         Catch ex As Exception
             AddLog(ex, "cnOpen")
+            Throw ex
         End Try
     End Sub
     ''' <summary>
@@ -74,7 +75,8 @@ Public Class Form2
     End Sub
     ''' <summary>
     ''' Returns the rows affected. On error the query is logged and the function returns the default
-    ''' 0. The connection is closed after every call.
+    ''' 0; a connection that cannot be opened is thrown by cnOpen. The connection is closed after every
+    ''' call.
     ''' </summary>
     Public Function ExecuteQuery(strQuery As String) As Integer
 
@@ -284,7 +286,8 @@ Public Class Form2
     End Function
     ''' <summary>
     ''' Returns the first column of the first row, Nothing when there are no rows, or 0 after a
-    ''' logged error. Pass CloseTheConnection False to keep myConn open for following calls.
+    ''' logged error; a connection that cannot be opened is thrown by cnOpen. Pass CloseTheConnection
+    ''' False to keep myConn open for following calls.
     ''' </summary>
     Protected Function ExecuteScalar(strQuery As String, Optional CloseTheConnection As Boolean = True)
 
@@ -353,7 +356,7 @@ Public Class Form2
                     ExecuteQuery(strQuery)
                     If IsViewExist(sViewName) Then intCounter = intCounter + 1
                 Catch ex As Exception
-                    ' OpenDataTableCBS has logged why the columns could not be read.
+                    ' OpenDataTableCBS or cnOpen has logged why the view could not be made.
                 End Try
             Next
             lblStatus.Text = intCounter & " View(s) Generated."
@@ -511,8 +514,8 @@ Public Class Form2
     End Function
 
     ''' <summary>
-    ''' Mirrors ExecuteQuery against ConnCBS: 0 on failure, and the connection is closed after every
-    ''' call.
+    ''' Mirrors ExecuteQuery against ConnCBS: 0 on failure, a failed open thrown, and the connection is
+    ''' closed after every call.
     ''' </summary>
     Public Function ExecuteQueryCBS(strQuery As String) As Integer
         Dim intRet As Integer = 0
@@ -562,7 +565,7 @@ Public Class Form2
 
     ''' <summary>
     ''' Mirrors cnOpen for ConnCBS: the object is created once, the string is read only while not
-    ''' open, and errors are logged.
+    ''' open, and errors are logged and rethrown.
     ''' </summary>
     Private Sub cnOpenCBS()
         Try
@@ -583,6 +586,7 @@ Public Class Form2
             End If
         Catch ex As Exception
             AddLog(ex, "cnOpenCBS")
+            Throw ex
         End Try
     End Sub
     Private Function GetDataAdapterCBS(strSQL As String) As System.Data.Common.DbDataAdapter

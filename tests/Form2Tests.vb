@@ -17,16 +17,14 @@ Public Class Form2Tests
         End Get
     End Property
 
-    ' Writes Form2's settings for dbType, with a new folder that holds both connection files unless
-    ' withFiles is False, and returns that folder.
-    Private Shared Function Configure(dbType As String, Optional withFiles As Boolean = True) As String
+    ' Writes Form2's settings for dbType, with a new folder that holds both connection files, and
+    ' returns that folder.
+    Private Shared Function Configure(dbType As String) As String
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Directory.CreateDirectory(folder)
-        If withFiles Then
-            Dim prefix = If(dbType = "MSSQL", SqlServer, MariaDB)
-            File.WriteAllText(Path.Combine(folder, "CBSMWDBConn.txt"), prefix & "TMW")
-            File.WriteAllText(Path.Combine(folder, "cbsdbconn.txt"), prefix & "TCBS")
-        End If
+        Dim prefix = If(dbType = "MSSQL", SqlServer, MariaDB)
+        File.WriteAllText(Path.Combine(folder, "CBSMWDBConn.txt"), prefix & "TMW")
+        File.WriteAllText(Path.Combine(folder, "cbsdbconn.txt"), prefix & "TCBS")
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.AppSettings.Settings.Clear()
         config.AppSettings.Settings.Add("DBTYPE", dbType)
@@ -68,6 +66,9 @@ Public Class Form2Tests
         ' Lets this process take down the windows of the forms that other tests closed.
         Application.DoEvents()
         Dim start As New ProcessStartInfo("mono", "eBankMWDataGeneration.exe") With {.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False}
+        ' The program reads its connection files from the exe's folder.
+        File.WriteAllText(Path.Combine(start.WorkingDirectory, "CBSMWDBConn.txt"), SqlServer & "TMW")
+        File.WriteAllText(Path.Combine(start.WorkingDirectory, "cbsdbconn.txt"), SqlServer & "TCBS")
         Using program = Process.Start(start)
             ' Exit's middle, in the window as Mono lays it out here.
             Using click = Process.Start("xdotool", "search --sync --onlyvisible --name ""Middleware Data Generation"" mousemove --window %1 239 140 click 1")
@@ -97,13 +98,28 @@ Public Class Form2Tests
         Assert.Equal(logBefore, LogLength())
     End Sub
 
-    <Fact>
-    Public Sub LoadLogsAMissingConnectionFile()
-        Dim folder = Configure("MSSQL", False)
-        Using f As New Form2
-            f.Show()
+    <Theory>
+    <InlineData("CBSMWDBConn.txt")>
+    <InlineData("cbsdbconn.txt")>
+    Public Sub LoadShowsAndLogsAMissingConnectionFile(missing As String)
+        Dim folder = Configure("MSSQL")
+        File.Delete(Path.Combine(folder, missing))
+        Dim messages = 0
+        ' Closes each message box that Load shows.
+        Using closer As New System.Windows.Forms.Timer With {.Interval = 200}
+            AddHandler closer.Tick, Sub()
+                                        For Each open As Form In Application.OpenForms
+                                            If TypeOf open IsNot Form2 Then messages += 1 : open.Close() : Exit For
+                                        Next
+                                    End Sub
+            closer.Start()
+            Using f As New Form2
+                f.Show()
+                Assert.False(f.Controls("Button1").Enabled)
+            End Using
         End Using
-        Assert.Contains(folder & "\CBSMWDBConn.txt not found", File.ReadAllText(LogFile))
+        Assert.Equal(1, messages)
+        Assert.Contains(folder & "\" & missing & " not found", File.ReadAllText(LogFile))
     End Sub
 
     <Fact>
