@@ -62,8 +62,8 @@ Public Class Form2
                 Try
                     If myConn.State <> ConnectionState.Closed Then
                         myConn.Close()
-                        myConn.Dispose()
                     End If
+                    myConn.Dispose()
                     myConn = Nothing
                 Catch ex As Exception
                     AddLog(ex, "cnClose")
