@@ -400,12 +400,12 @@ Public Class Form2
     ''' follow-up call. Unlike ExecuteQuery, this logs and then rethrows.
     ''' </summary>
     Public Function OpenDataTable(strSQL As String, Optional ByVal TableName As String = "", Optional ByVal pCloseConn As Boolean = True) As DataTable
-        Dim cmd As System.Data.Common.DbDataAdapter
+        Dim da As System.Data.Common.DbDataAdapter
         Dim dt As New DataTable
         Try
             cnOpen()
-            cmd = GetDataAdapter(strSQL)
-            cmd.Fill(dt)
+            da = GetDataAdapter(strSQL)
+            da.Fill(dt)
             If TableName.Trim <> "" Then
                 dt.TableName = TableName
             End If
@@ -418,10 +418,10 @@ Public Class Form2
             If pCloseConn Then
                 cnClose()
             End If
-            If cmd IsNot Nothing Then
-                cmd.Dispose()
+            If da IsNot Nothing Then
+                da.Dispose()
             End If
-            cmd = Nothing
+            da = Nothing
             dt = Nothing
         End Try
     End Function
@@ -430,24 +430,24 @@ Public Class Form2
     ''' first.
     ''' </summary>
     Private Function GetDataAdapter(strSQL As String) As System.Data.Common.DbDataAdapter
-        Dim cmd As System.Data.Common.DbDataAdapter
+        Dim da As System.Data.Common.DbDataAdapter
         Try
-            cmd = New SqlClient.SqlDataAdapter()
+            da = New SqlClient.SqlDataAdapter()
             If DBType = DataBaseTypeEnum.dbSQLServer Then
-                cmd = New System.Data.SqlClient.SqlDataAdapter(strSQL, myConn)
+                da = New System.Data.SqlClient.SqlDataAdapter(strSQL, myConn)
             ElseIf DBType = DataBaseTypeEnum.dbOracle Then
-                cmd = New Oracle.ManagedDataAccess.Client.OracleDataAdapter(strSQL, myConn)
+                da = New Oracle.ManagedDataAccess.Client.OracleDataAdapter(strSQL, myConn)
             ElseIf DBType = DataBaseTypeEnum.dbMySQL Then
-                cmd = New System.Data.Odbc.OdbcDataAdapter(strSQL, myConn)
+                da = New System.Data.Odbc.OdbcDataAdapter(strSQL, myConn)
             ElseIf DBType = DataBaseTypeEnum.dbDB2 Then
-                cmd = New System.Data.OleDb.OleDbDataAdapter(strSQL, myConn)
+                da = New System.Data.OleDb.OleDbDataAdapter(strSQL, myConn)
             End If
-            Return cmd
+            Return da
         Catch ex As Exception
             Throw ex
         Finally
             ' Clearing the local in Finally does not change the adapter already returned.
-            cmd = Nothing
+            da = Nothing
         End Try
     End Function
 
@@ -537,12 +537,12 @@ Public Class Form2
         End Try
     End Function
     Public Function OpenDataTableCBS(strSQL As String, Optional ByVal TableName As String = "", Optional ByVal pCloseConn As Boolean = True) As DataTable
-        Dim cmd As System.Data.Common.DbDataAdapter
+        Dim da As System.Data.Common.DbDataAdapter
         Dim dt As New DataTable
         Try
             cnOpenCBS()
-            cmd = GetDataAdapterCBS(strSQL)
-            cmd.Fill(dt)
+            da = GetDataAdapterCBS(strSQL)
+            da.Fill(dt)
             If TableName.Trim <> "" Then
                 dt.TableName = TableName
             End If
@@ -555,10 +555,10 @@ Public Class Form2
             If pCloseConn Then
                 cnCloseCBS()
             End If
-            If cmd IsNot Nothing Then
-                cmd.Dispose()
+            If da IsNot Nothing Then
+                da.Dispose()
             End If
-            cmd = Nothing
+            da = Nothing
             dt = Nothing
         End Try
     End Function
@@ -590,23 +590,23 @@ Public Class Form2
         End Try
     End Sub
     Private Function GetDataAdapterCBS(strSQL As String) As System.Data.Common.DbDataAdapter
-        Dim cmd As System.Data.Common.DbDataAdapter
+        Dim da As System.Data.Common.DbDataAdapter
         Try
-            cmd = New SqlClient.SqlDataAdapter()
+            da = New SqlClient.SqlDataAdapter()
             If DBType = DataBaseTypeEnum.dbSQLServer Then
-                cmd = New System.Data.SqlClient.SqlDataAdapter(strSQL, ConnCBS)
+                da = New System.Data.SqlClient.SqlDataAdapter(strSQL, ConnCBS)
             ElseIf DBType = DataBaseTypeEnum.dbOracle Then
-                cmd = New Oracle.ManagedDataAccess.Client.OracleDataAdapter(strSQL, ConnCBS)
+                da = New Oracle.ManagedDataAccess.Client.OracleDataAdapter(strSQL, ConnCBS)
             ElseIf DBType = DataBaseTypeEnum.dbMySQL Then
-                cmd = New System.Data.Odbc.OdbcDataAdapter(strSQL, ConnCBS)
+                da = New System.Data.Odbc.OdbcDataAdapter(strSQL, ConnCBS)
             ElseIf DBType = DataBaseTypeEnum.dbDB2 Then
-                cmd = New System.Data.OleDb.OleDbDataAdapter(strSQL, ConnCBS)
+                da = New System.Data.OleDb.OleDbDataAdapter(strSQL, ConnCBS)
             End If
-            Return cmd
+            Return da
         Catch ex As Exception
             Throw ex
         Finally
-            cmd = Nothing
+            da = Nothing
         End Try
     End Function
     Protected Sub cnCloseCBS()
